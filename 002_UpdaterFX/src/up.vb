@@ -1,4 +1,4 @@
-Module UpdaterFX
+Module CommonModule
 
 ' ------------------------- CONSTANTS -------------------------
 Public Const MAXUPDATEINFOLINE As Integer = 1000
@@ -97,5 +97,31 @@ Public Sub InitUpInfo()
     UpInfo.DownloadingNumber = 0
     UpInfo.UnpackingCab = ""
 End Sub
+
+Public Sub GetDownload(ByVal aURL As String, ByVal aSavePath As String)
+    ' Synchronous download; the save folder is created when missing. A failed download leaves
+    ' no file and throws nothing, so the caller only checks whether the file exists.
+    Try
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(aSavePath))
+        Using Client As New System.Net.WebClient()
+            Client.DownloadFile(aURL, aSavePath)
+        End Using
+    Catch
+        If System.IO.File.Exists(aSavePath) Then System.IO.File.Delete(aSavePath)
+    End Try
+End Sub
+
+Public Function GetSystemFolder() As String
+    Return Environment.SystemDirectory
+End Function
+
+Public Function GetWindowsFolder() As String
+    Return Environment.GetFolderPath(Environment.SpecialFolder.Windows)
+End Function
+
+Public Function GetSystemDrive() As String
+    ' The root of the system folder's drive, e.g. "C:\"; empty where there is no system folder.
+    Return Left(GetSystemFolder, 3)
+End Function
 
 End Module
