@@ -180,10 +180,10 @@ Public Class frmMain
         p.StartInfo.WorkingDirectory = System.IO.Path.GetDirectoryName(aCabPath)
         p.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
 
-        p.Start()
         p.EnableRaisingEvents = True
         p.SynchronizingObject = Me
         AddHandler p.Exited, AddressOf p_Exited
+        p.Start()
     End Sub
 
     Private Sub p_Exited(ByVal sender As Object, ByVal e As EventArgs)

@@ -336,11 +336,11 @@ Public Class frmMain
 
         vProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
 
-        vProcess.Start()
         vProcess.EnableRaisingEvents = True
         vProcess.SynchronizingObject = Me '実行ファイルはこのアプリケーション
         'プロセスの終了を通知
         AddHandler vProcess.Exited, AddressOf p_Exited
+        vProcess.Start()
 
     End Sub
 
