@@ -136,7 +136,8 @@ Public Class Prog
     Public Shared Function NewContents(Optional ByVal aExtrac32 As Boolean = True) As String
         Dim vDir As String = Path.Combine(Path.GetTempPath(), "upd_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(vDir, "exe/media"))
-        Directory.CreateDirectory(Path.Combine(vDir, "v2System/exe/media"))
+        Directory.CreateDirectory(Path.Combine(vDir, "v2System/exe"))
+        Directory.CreateDirectory(Path.Combine(vDir, "v2system/exe/media"))
         If aExtrac32 Then File.Copy(RepoPath("stubs/extrac32.exe"), Path.Combine(vDir, "exe/media/extrac32.exe"))
         File.Copy(RepoPath("stubs/game.exe"), Path.Combine(vDir, "exe/game.exe"))
         File.Copy(RepoPath("stubs/game.exe"), Path.Combine(vDir, "v2System/exe/game.exe"))

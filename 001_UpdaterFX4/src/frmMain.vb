@@ -36,7 +36,7 @@ Public Class frmMain
         Call InitUpInfo()
         ADInfo.PicturePath = System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2system\exe\media\tcv2ad.png")
         ADInfo.URLTextPath = System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2system\exe\media\tcv2ad.txt")
-
+        Call utRefreshAD()
 
         Me.Show()
         Me.Refresh()
@@ -400,6 +400,26 @@ Public Class frmMain
                 Call utUpdateComplete("最新ファイルを適用しました。")
             Else
                 Call utStartDL(UpInfo.CabParam(UpInfo.DownloadingNumber, 0), System.IO.Path.Combine(CommonInfo.TempFolder, System.IO.Path.GetFileName(UpInfo.CabParam(UpInfo.DownloadingNumber, 0))))
+            End If
+        End If
+    End Sub
+
+    Private Sub utRefreshAD()
+        '広告画像とリンク先(テキストの1行目)を読み込む
+        Dim aLineChar As String
+        If System.IO.File.Exists(ADInfo.PicturePath) Then
+            Dim aImage As System.Drawing.Image = System.Drawing.Image.FromFile(ADInfo.PicturePath)
+            picAD.Image = New System.Drawing.Bitmap(aImage)
+            aImage.Dispose()
+        End If
+        If System.IO.File.Exists(ADInfo.URLTextPath) Then
+            Dim cr As New System.IO.StreamReader(ADInfo.URLTextPath, System.Text.Encoding.GetEncoding("Shift-JIS"))
+            aLineChar = cr.ReadLine()
+            cr.Close()
+            picAD.Cursor = System.Windows.Forms.Cursors.Default
+            If Len(aLineChar) >= 7 AndAlso aLineChar.Substring(0, 4) = "http" Then
+                ADInfo.LinkURL = aLineChar
+                picAD.Cursor = System.Windows.Forms.Cursors.Hand
             End If
         End If
     End Sub
