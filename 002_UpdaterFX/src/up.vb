@@ -73,9 +73,11 @@ Public Sub InitCommonInfo()
         If System.IO.File.Exists(Extrac32Exe) Then
             CommonInfo.Extrac32Path = Extrac32Exe
         Else
-            ' The bundled copy is used without an existence check and needs ContentsFolder set.
+            ' The bundled copy needs ContentsFolder set and is taken only when it exists;
+            ' otherwise Extrac32Path stays "" and the caller starts the recovery.
             Extrac32Exe = System.IO.Path.Combine( _
                CommonInfo.ContentsFolder, "exe\media\extrac32.exe")
+            If Not System.IO.File.Exists(Extrac32Exe) Then Extrac32Exe = ""
             CommonInfo.Extrac32Path = Extrac32Exe
         End If
     End If
