@@ -58,4 +58,97 @@ Public Class JobTests
                End Sub)
     End Sub
 
+    '適用済み: 履歴ログがあれば cab をダウンロードしない。UpdaterFX4 はすぐにゲームを起動して閉じる
+    <Theory, InlineData("UpdaterFX4"), InlineData("UpdaterFX")>
+    Public Sub AlreadyApplied_DownloadsNothing(ByVal aName As String)
+        Dim vProg As New Prog(aName)
+        Dim vContents As String = Prog.NewContents()
+        Directory.CreateDirectory(Path.Combine(vContents, vProg.HistoryDir))
+        File.WriteAllText(Path.Combine(vContents, vProg.HistoryDir, LocalServer.LogName("one.cab")), "")
+        Using vServer As New LocalServer()
+            Dim vURL As String = vServer.PutList("contents.dat", "//update", vServer.CabLine("one.cab", "data"), "//close")
+            Ui.Run(Sub()
+                       Dim vForm As Form = vProg.Start(vURL, vContents)
+                       Prog.Click(vForm, "cmdUpStart")
+                       Assert.Contains("■Update完了: すでに最新ファイルが適用されています。", Prog.Ctl(vForm, "txtResult").Text)
+                       Assert.Equal(aName = "UpdaterFX4", vForm.IsDisposed)
+                   End Sub)
+            Assert.DoesNotContain("one.cab", vServer.Requests)
+        End Using
+        Dim vGameLog As String = Path.Combine(vContents, vProg.GameDir, "game.log")
+        If aName = "UpdaterFX4" Then
+            Assert.True(Ui.WaitFor(Function() File.Exists(vGameLog)))
+        Else
+            Assert.False(File.Exists(vGameLog))
+        End If
+    End Sub
+
+    '閉じる: 更新の完了後、ゲームをそのフォルダ(UpdaterFX4: v2System\exe、UpdaterFX: exe)から起動する
+    <Theory, InlineData("UpdaterFX4"), InlineData("UpdaterFX")>
+    Public Sub Go_StartsGameAfterUpdate(ByVal aName As String)
+        Dim vProg As New Prog(aName)
+        Dim vContents As String = Prog.NewContents()
+        Dim vGameLog As String = Path.Combine(vContents, vProg.GameDir, "game.log")
+        Ui.Run(Sub()
+                   Dim vForm As Form = vProg.Start("go.dat", vContents)
+                   vProg.SetInfo("UpInfo", "FlagCompleted", True)
+                   Prog.Click(vForm, "cmdGo")
+                   Assert.True(vForm.IsDisposed)
+                   Assert.True(WaitFor(Function() File.Exists(vGameLog)))
+               End Sub)
+        Assert.StartsWith(Path.Combine(vContents, vProg.GameDir), File.ReadAllText(vGameLog))
+    End Sub
+
+    '中止: ダウンロード中に中止すると ■Update中止 を記録し、再試行できる
+    <Theory, InlineData("UpdaterFX4"), InlineData("UpdaterFX")>
+    Public Sub DLStop_AbortsDownload(ByVal aName As String)
+        Dim vProg As New Prog(aName)
+        Dim vContents As String = Prog.NewContents()
+        Using vServer As New LocalServer()
+            Dim vURL As String = vServer.PutList("contents.dat", "//update", vServer.CabLine("slow.cab", ""), "//close")
+            Ui.Run(Sub()
+                       Dim vForm As Form = vProg.Start(vURL, vContents)
+                       Prog.Click(vForm, "cmdUpStart")
+                       Assert.True(WaitFor(Function() Prog.Ctl(vForm, "cmdDLStop").Enabled))
+                       Prog.Click(vForm, "cmdDLStop")
+                       Assert.True(WaitFor(Function() Prog.Ctl(vForm, "txtResult").Text.Contains("■Update中止: ")))
+                       Assert.True(Prog.Ctl(vForm, "cmdUpStart").Enabled)
+                       Assert.False(CBool(vProg.GetInfo("UpInfo", "FlagCompleted")))
+                   End Sub)
+        End Using
+    End Sub
+
+    'cab展開: 選んだ cab をその横に展開する
+    <Theory, InlineData("UpdaterFX4"), InlineData("UpdaterFX")>
+    Public Sub UnpackCab_ExtractsBesideCab(ByVal aName As String)
+        Dim vProg As New Prog(aName)
+        Dim vContents As String = Prog.NewContents()
+        Dim vCab As String = Path.Combine(vContents, "one.cab")
+        File.Copy(Prog.RepoPath("tests/data/one.cab"), vCab)
+        Ui.Run(Sub()
+                   Dim vForm As Form = vProg.Start("cab.dat", vContents)
+                   Prog.Invoke(vForm, "utUnpackCab", vCab)
+                   Assert.True(WaitFor(Function() File.Exists(Path.Combine(vContents, "a.txt"))))
+               End Sub)
+        Assert.True(File.Exists(vCab))
+    End Sub
+
+    'gzip圧縮 / gzip展開: 圧縮して展開すると同じバイト列に戻る
+    <Fact>
+    Public Sub Gzip_RoundTrips()
+        Dim vSrc As String = Path.Combine(Prog.NewContents(), "data.bin")
+        Dim vBytes(5000) As Byte
+        Dim vRandom As New Random(1)
+        vRandom.NextBytes(vBytes)
+        File.WriteAllBytes(vSrc, vBytes)
+        Ui.Run(Sub()
+                   Dim vForm As New UpdaterFX.frmMain()
+                   AddForm(vForm)
+                   Dim vGz As String = CStr(Prog.Invoke(vForm, "utGzipCompress", vSrc))
+                   Assert.Equal(vSrc & ".gz", vGz)
+                   Assert.Equal(vGz & ".bmp", Prog.Invoke(vForm, "utGzipDecompress", vGz, vGz & ".bmp"))
+               End Sub)
+        Assert.Equal(vBytes, File.ReadAllBytes(vSrc & ".gz.bmp"))
+    End Sub
+
 End Class
