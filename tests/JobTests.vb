@@ -65,6 +65,7 @@ Public Class JobTests
         Dim vContents As String = Prog.NewContents()
         Directory.CreateDirectory(Path.Combine(vContents, vProg.HistoryDir))
         File.WriteAllText(Path.Combine(vContents, vProg.HistoryDir, LocalServer.LogName("one.cab")), "")
+        Dim vGameLog As String = Path.Combine(vContents, vProg.GameDir, "game.log")
         Using vServer As New LocalServer()
             Dim vURL As String = vServer.PutList("contents.dat", "//update", vServer.CabLine("one.cab", "data"), "//close")
             Ui.Run(Sub()
@@ -72,15 +73,10 @@ Public Class JobTests
                        Prog.Click(vForm, "cmdUpStart")
                        Assert.Contains("■Update完了: すでに最新ファイルが適用されています。", Prog.Ctl(vForm, "txtResult").Text)
                        Assert.Equal(aName = "UpdaterFX4", vForm.IsDisposed)
+                       Assert.Equal(aName = "UpdaterFX4", WaitFor(Function() File.Exists(vGameLog), 1))
                    End Sub)
             Assert.DoesNotContain("one.cab", vServer.Requests)
         End Using
-        Dim vGameLog As String = Path.Combine(vContents, vProg.GameDir, "game.log")
-        If aName = "UpdaterFX4" Then
-            Assert.True(Ui.WaitFor(Function() File.Exists(vGameLog)))
-        Else
-            Assert.False(File.Exists(vGameLog))
-        End If
     End Sub
 
     '閉じる: 更新の完了後、ゲームをそのフォルダ(UpdaterFX4: v2System\exe、UpdaterFX: exe)から起動する
