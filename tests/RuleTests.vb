@@ -41,8 +41,7 @@ Public Class RuleTests
     Public Sub ReadCabParam_SelectsNewCabsInsideContents(ByVal aName As String)
         Dim vProg As New Prog(aName)
         Dim vContents As String = Prog.NewContents()
-        Directory.CreateDirectory(Path.Combine(vContents, vProg.HistoryDir))
-        File.WriteAllText(Path.Combine(vContents, vProg.HistoryDir, LocalServer.LogName("one.cab")), "")
+        vProg.WriteHistoryLog(vContents, "one.cab")
         Using vServer As New LocalServer()
             Dim vURL As String = vServer.PutList("contents.dat", "x", "//update", "# memo,a,b,c,d",
                 vServer.CabLine("one.cab", "data"), vServer.CabLine("two.cab", "../out"), vServer.CabLine("three.cab", "sub"), "//close")

@@ -65,7 +65,6 @@ End Module
 '各プログラム(UpdaterFX4 / UpdaterFX)の frmMain と CommonModule
 Public Class Prog
 
-    Public ReadOnly Name As String
     Public ReadOnly HistoryDir As String    'Contents 相対の履歴フォルダ
     Public ReadOnly GameDir As String       'Contents 相対のゲームのフォルダ
     Public ReadOnly ADBase As String        '広告画像・リンクのパス(拡張子なし)
@@ -73,7 +72,6 @@ Public Class Prog
     Private ReadOnly vModule As Type
 
     Public Sub New(ByVal aName As String)
-        Name = aName
         If aName = "UpdaterFX4" Then
             vFormType = GetType(UpdaterFX4.frmMain)
             HistoryDir = "v2System/History" : GameDir = "v2System/exe" : ADBase = "v2system\exe\media\tcv2ad"
@@ -108,6 +106,12 @@ Public Class Prog
         vModule.GetMethod("InitUpInfo").Invoke(Nothing, Nothing)
         Return vForm
     End Function
+
+    'cab の履歴ログを置き、適用済みにする
+    Public Sub WriteHistoryLog(ByVal aContents As String, ByVal aCab As String)
+        Directory.CreateDirectory(Path.Combine(aContents, HistoryDir))
+        File.WriteAllText(Path.Combine(aContents, HistoryDir, LocalServer.LogName(aCab)), "")
+    End Sub
 
     'フォームの Private メソッド(ボタンのハンドラ等)を呼ぶ
     Public Shared Function Invoke(ByVal aForm As Form, ByVal aName As String, ParamArray aArgs() As Object) As Object
