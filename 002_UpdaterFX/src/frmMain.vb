@@ -350,9 +350,20 @@ Public Class frmMain
         Dim vFileName As String
         Dim vSearchDirectory() As String
         Dim vCopyToDir As String
+        Dim vProcess As Process = CType(sender, Process)
+        Dim vExitCode As Integer = vProcess.ExitCode
+
+        '終了したextrac32のプロセスを解放
+        vProcess.Dispose()
 
         'Tempに保存したCabが存在するかチェックし、除去する
         If File.Exists(UpInfo.UnpackingCab) Then
+
+            '展開に失敗したCabは履歴を作らずに中止する(再試行で取り直す)
+            If vExitCode <> 0 Then
+                utUpdateAbort(Path.GetFileName(UpInfo.UnpackingCab) & "を展開できませんでした。")
+                Exit Sub
+            End If
 
             'ファイル展開完了
             utResultAdd("→" & Path.GetFileName(UpInfo.UnpackingCab) & "の展開完了。")
@@ -380,7 +391,7 @@ Public Class frmMain
             If Not Directory.Exists(Path.GetDirectoryName(vFileName)) Then
                 Directory.CreateDirectory(Path.GetDirectoryName(vFileName))
             End If
-            File.Create(vFileName)
+            File.Create(vFileName).Close()
 
             UpInfo.UnpackingCab = ""
 
@@ -737,6 +748,9 @@ Public Class frmMain
             p.StartInfo.WorkingDirectory = System.IO.Path.GetDirectoryName(p.StartInfo.FileName)
             p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             p.Start()
+            If Err.Number <> 0 Then
+                MsgBox(p.StartInfo.FileName & "を起動できませんでした。" & vbCrLf & Err.Description, MsgBoxStyle.OkOnly, Me.Text)
+            End If
         End If
 
         Me.Close()
