@@ -190,8 +190,16 @@ Public Class frmMain
         'p.Exited
         Dim aFilePath As String
         Dim aCopyFolder As String
+        Dim aProcess As System.Diagnostics.Process = CType(sender, System.Diagnostics.Process)
+        Dim aExitCode As Integer = aProcess.ExitCode
+        aProcess.Dispose()
         'Kickstart時にcabを展開していた場合
         If System.IO.File.Exists(UpInfo.UnpackingCab) Then
+            '展開に失敗したcabは履歴を作らずに中止する(再試行で取り直す)
+            If aExitCode <> 0 Then
+                Call utUpdateAbort(System.IO.Path.GetFileName(UpInfo.UnpackingCab) & "を展開できませんでした。")
+                Exit Sub
+            End If
             Call utResultAdd("→" & System.IO.Path.GetFileName(UpInfo.UnpackingCab) & "の展開完了。")
             System.IO.File.Delete(UpInfo.UnpackingCab)
 
@@ -212,7 +220,7 @@ Public Class frmMain
             If Not System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(UpInfo.CabParam(UpInfo.DownloadingNumber, 2))) Then
                 System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(UpInfo.CabParam(UpInfo.DownloadingNumber, 2)))
             End If
-            System.IO.File.Create(UpInfo.CabParam(UpInfo.DownloadingNumber, 2))
+            System.IO.File.Create(UpInfo.CabParam(UpInfo.DownloadingNumber, 2)).Close()
             UpInfo.UnpackingCab = ""
         End If
     End Sub
@@ -449,6 +457,9 @@ Public Class frmMain
             p.StartInfo.WorkingDirectory = System.IO.Path.GetDirectoryName(p.StartInfo.FileName)
             p.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Normal
             p.Start()
+            If Err.Number <> 0 Then
+                MsgBox(p.StartInfo.FileName & "を起動できませんでした。" & vbCrLf & Err.Description, MsgBoxStyle.OkOnly, Me.Text)
+            End If
         End If
         Me.Close()
     End Sub
