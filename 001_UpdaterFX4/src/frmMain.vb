@@ -4,8 +4,8 @@ Public Class frmMain
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'コマンドパラメータ参照 ＋ Contents場所とCabDLするURLを初期化
         Dim aProcessN As Integer = 0
-        Dim aommline As String
-        Dim aCab32Path As String
+        Dim aCommandLine As String
+        Dim aExpandPath As String
         Dim aSavePath As String
         Dim aExtractPath As String
         utResizes()
@@ -14,16 +14,16 @@ Public Class frmMain
         My.Application.Info.Version.Minor & "." & _
         My.Application.Info.Version.Revision
         RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Garsato\Players")
-        For Each aommline In My.Application.CommandLineArgs
-            If aommline <> "" Then
+        For Each aCommandLine In My.Application.CommandLineArgs
+            If aCommandLine <> "" Then
                 aProcessN += 1
                 Select Case aProcessN
                     Case 1
-                        CommonInfo.DatURL = aommline
+                        CommonInfo.DatURL = aCommandLine
                     Case 2
-                        CommonInfo.ContentsFolder = aommline
+                        CommonInfo.ContentsFolder = aCommandLine
                     Case 3
-                        CommonInfo.LinkExeFile = aommline
+                        CommonInfo.LinkExeFile = aCommandLine
                 End Select
             End If
         Next
@@ -46,8 +46,8 @@ Public Class frmMain
             MsgBox("Extrac32.exeが見つかりません。" & vbCrLf & _
             "Extrac32.exeはファイル展開に必要なWindowsのファイルです。", _
             MsgBoxStyle.OkOnly, "ファイル展開に関する問題点")
-            aCab32Path = System.IO.Path.Combine(Environment.SystemDirectory, "expand.exe")
-            If System.IO.File.Exists(aCab32Path) Then
+            aExpandPath = System.IO.Path.Combine(Environment.SystemDirectory, "expand.exe")
+            If System.IO.File.Exists(aExpandPath) Then
                 MsgBox("WindowsXP/2000のインストールCDをドライブにセットし、I386フォルダにあるExtrac32.ex_を指定してください。", _
                 MsgBoxStyle.OkOnly, "Extrac32.exe復旧")
                 utResultAdd("■WindowsXP/2000のインストールCDをドライブにセットし、I386フォルダにあるExtrac32.ex_を指定してください。")
@@ -66,7 +66,7 @@ Public Class frmMain
                         If System.IO.File.Exists(aExtractPath) Then
                             System.IO.File.Copy(aExtractPath, CommonInfo.Extrac32Path, True)
                         Else
-                            Shell("""" & aCab32Path & """ """ & aSavePath & """ """ & aExtractPath & """", AppWinStyle.Hide, True)
+                            Shell("""" & aExpandPath & """ """ & aSavePath & """ """ & aExtractPath & """", AppWinStyle.Hide, True)
                             System.IO.File.Copy(aExtractPath, CommonInfo.Extrac32Path, True)
                         End If
                         utResultAdd("→Extrac32.exeの復旧作業が完了しました。")
@@ -300,30 +300,30 @@ Public Class frmMain
         Dim readCabPram As String
         Dim aCabLog As String
         Dim aCabN As Integer
-        Dim messageParam(4) As String
+        Dim aCabParam(4) As String
         'Cab読み込み上書き用
         UpInfo.CabCount = 0
         For aLineN = 1 To UpInfo.LineLast - 0
             If Len(UpInfo.LineValue(aLineN)) >= 4 Then
                 If UpInfo.LineValue(aLineN).Substring(0, "4") = "http" Then
                     readCabPram = UpInfo.LineValue(aLineN)
-                    messageParam = readCabPram.Split(",")
+                    aCabParam = readCabPram.Split(",")
                     aCabLog = System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2System\History")
-                    aCabLog = System.IO.Path.Combine(aCabLog, System.IO.Path.GetFileName(messageParam(0)) & "_" & messageParam(1) & "_" & messageParam(2) & "_" & messageParam(3) & ".log")
+                    aCabLog = System.IO.Path.Combine(aCabLog, System.IO.Path.GetFileName(aCabParam(0)) & "_" & aCabParam(1) & "_" & aCabParam(2) & "_" & aCabParam(3) & ".log")
                     If Not System.IO.File.Exists(aCabLog) _
                         AndAlso utIsInsideFolder(System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2System\History"), aCabLog) _
-                        AndAlso utIsInsideFolder(CommonInfo.ContentsFolder, System.IO.Path.Combine(CommonInfo.ContentsFolder, messageParam(4))) Then
+                        AndAlso utIsInsideFolder(CommonInfo.ContentsFolder, System.IO.Path.Combine(CommonInfo.ContentsFolder, aCabParam(4))) Then
                         'From ver.1.2.0
                         'URL, Package, version, releaseDate(string) and DestiFolder Description
                         UpInfo.CabCount += 1
                         aCabN = UpInfo.CabCount
                         'URL
-                        UpInfo.CabParam(aCabN, 0) = messageParam(0)
+                        UpInfo.CabParam(aCabN, 0) = aCabParam(0)
                         'DestiFolder Description
-                        UpInfo.CabParam(aCabN, 1) = messageParam(4)
+                        UpInfo.CabParam(aCabN, 1) = aCabParam(4)
                         'Package, version, releaseDate(string) Description
                         UpInfo.CabParam(aCabN, 2) = aCabLog
-                        utResultAdd("・候補 " & System.IO.Path.GetFileName(messageParam(0)))
+                        utResultAdd("・候補 " & System.IO.Path.GetFileName(aCabParam(0)))
                     End If
                 End If
             End If
@@ -442,15 +442,15 @@ Public Class frmMain
 
     Private Sub Closer()
         On Error Resume Next
-        Dim aFlagLunch As Boolean = False
+        Dim aFlagLaunch As Boolean = False
         'プロセス開始
         If UpInfo.FlagCompleted Then
-            aFlagLunch = True
+            aFlagLaunch = True
         ElseIf MsgBox("最新ファイルを適用できませんでした。" & vbCrLf & _
               "現在の環境下にあるファイルで『タクティクスチャレンジv2』を実行しますか？", 4, Me.Text) = 6 Then
-            aFlagLunch = True
+            aFlagLaunch = True
         End If
-        If aFlagLunch Then
+        If aFlagLaunch Then
             Dim p As New System.Diagnostics.Process()
             p.StartInfo.FileName = System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2System\exe\" & CommonInfo.LinkExeFile)
             p.StartInfo.Arguments = ""

@@ -192,15 +192,15 @@ Public Class frmMain
     '****************************************************************************
     Private Function utGzipDecompress(ByVal aGZipPath As String, ByVal aDestPath As String) As String
 
-        Dim vGZipStream As FileStream
+        Dim vStreamRead As FileStream
         Dim vGunzip As GZipStream
         Dim vOut As FileStream
         Dim vBuf(1024) As Byte
 
         'gunzip展開
-        vGZipStream = New FileStream(aGZipPath, FileMode.Open, FileAccess.Read)
+        vStreamRead = New FileStream(aGZipPath, FileMode.Open, FileAccess.Read)
 
-        vGunzip = New GZipStream(vGZipStream, CompressionMode.Decompress)
+        vGunzip = New GZipStream(vStreamRead, CompressionMode.Decompress)
 
         vOut = New FileStream(aDestPath, FileMode.Create, FileAccess.Write)
 
@@ -497,7 +497,7 @@ Public Class frmMain
 
         Dim vLineCount As Integer
         Dim vCabParam(4) As String
-        Dim vHistoryDir As String
+        Dim vHistoryLog As String
 
         'Cab数カウント開始
         UpInfo.CabCount = 0
@@ -508,17 +508,17 @@ Public Class frmMain
                 If UpInfo.LineValue(vLineCount).Substring(0, Len("http")) = "http" Then
                     vCabParam = UpInfo.LineValue(vLineCount).Split(","c)
                     '履歴ファイルのパスを設定
-                    vHistoryDir = Path.Combine(CommonInfo.ContentsFolder, "History")
-                    vHistoryDir = Path.Combine(vHistoryDir, System.IO.Path.GetFileName(vCabParam(0)) & "_" & vCabParam(1) & "_" & vCabParam(2) & "_" & vCabParam(3) & ".log")
+                    vHistoryLog = Path.Combine(CommonInfo.ContentsFolder, "History")
+                    vHistoryLog = Path.Combine(vHistoryLog, System.IO.Path.GetFileName(vCabParam(0)) & "_" & vCabParam(1) & "_" & vCabParam(2) & "_" & vCabParam(3) & ".log")
                     'ログファイルが存在しないcabが対象
-                    If Not File.Exists(vHistoryDir) Then
+                    If Not File.Exists(vHistoryLog) Then
                         '配置先と履歴ファイルがContentsフォルダ内に収まるcabのみ対象
-                        If utIsInsideFolder(Path.Combine(CommonInfo.ContentsFolder, "History"), vHistoryDir) AndAlso _
+                        If utIsInsideFolder(Path.Combine(CommonInfo.ContentsFolder, "History"), vHistoryLog) AndAlso _
                             utIsInsideFolder(CommonInfo.ContentsFolder, Path.Combine(CommonInfo.ContentsFolder, vCabParam(4))) Then
                             UpInfo.CabCount = UpInfo.CabCount + 1
                             UpInfo.CabParam(UpInfo.CabCount, 0) = vCabParam(0)
                             UpInfo.CabParam(UpInfo.CabCount, 1) = vCabParam(4)
-                            UpInfo.CabParam(UpInfo.CabCount, 2) = vHistoryDir
+                            UpInfo.CabParam(UpInfo.CabCount, 2) = vHistoryLog
                             utResultAdd("・候補 " & System.IO.Path.GetFileName(vCabParam(0)))
                         Else
                             utResultAdd("・対象外 " & System.IO.Path.GetFileName(vCabParam(0)))
@@ -657,7 +657,7 @@ Public Class frmMain
 
         Dim vImage As System.Drawing.Image
         Dim vBitMap As System.Drawing.Bitmap
-        Dim vSW As System.IO.StreamReader
+        Dim vSR As System.IO.StreamReader
         Dim vStr As String
 
         If System.IO.File.Exists(ADInfo.PicturePath) Then
@@ -671,14 +671,14 @@ Public Class frmMain
         End If
 
         If System.IO.File.Exists(ADInfo.URLTextPath) Then
-            vSW = New StreamReader(ADInfo.URLTextPath, System.Text.Encoding.GetEncoding("Shift-JIS"))
-            vStr = vSW.ReadLine()
+            vSR = New StreamReader(ADInfo.URLTextPath, System.Text.Encoding.GetEncoding("Shift-JIS"))
+            vStr = vSR.ReadLine()
             picAD.Cursor = Cursors.Default
             If Len(vStr) >= 7 AndAlso vStr.Substring(0, Len("http")) = "http" Then
                 ADInfo.LinkURL = vStr
                 picAD.Cursor = Cursors.Hand
             End If
-            vSW.Close()
+            vSR.Close()
         End If
 
     End Sub
