@@ -74,14 +74,14 @@ Public Class frmMain
                     End If
                 Else
                     utResultAdd("→Extrac32.exeの復旧作業が中止されました。")
-                    MsgBox("Extrac32.exeの復旧作業を行なえないため続行できません。", 0, "ファイル展開に関する問題点")
+                    MsgBox("Extrac32.exeの復旧作業を行なえないため続行できません。", MsgBoxStyle.OkOnly, "ファイル展開に関する問題点")
                     System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
                     cmdGo.Enabled = True
                     Exit Sub
                 End If
             Else
                 MsgBox("Expand.exeが見つかりません。" & vbCrLf & "Extrac32.exeの復旧作業を行なえないため続行できません。", _
-                0, "ファイル展開に関する問題点")
+                MsgBoxStyle.OkOnly, "ファイル展開に関する問題点")
                 utResultAdd("→Extrac32.exeの復旧作業を続行できません。")
                 System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
                 cmdGo.Enabled = True
@@ -297,17 +297,15 @@ Public Class frmMain
     Private Function utReadCabParam() As Boolean
         'DLの必要な cab を確認する
         Dim aLineN As Integer
-        Dim readCabPram As String
         Dim aCabLog As String
         Dim aCabN As Integer
         Dim aCabParam(4) As String
         'Cab読み込み上書き用
         UpInfo.CabCount = 0
-        For aLineN = 1 To UpInfo.LineLast - 0
+        For aLineN = 1 To UpInfo.LineLast
             If Len(UpInfo.LineValue(aLineN)) >= 4 Then
-                If UpInfo.LineValue(aLineN).Substring(0, "4") = "http" Then
-                    readCabPram = UpInfo.LineValue(aLineN)
-                    aCabParam = readCabPram.Split(",")
+                If UpInfo.LineValue(aLineN).Substring(0, 4) = "http" Then
+                    aCabParam = UpInfo.LineValue(aLineN).Split(","c)
                     aCabLog = System.IO.Path.Combine(CommonInfo.ContentsFolder, "v2System\History")
                     aCabLog = System.IO.Path.Combine(aCabLog, System.IO.Path.GetFileName(aCabParam(0)) & "_" & aCabParam(1) & "_" & aCabParam(2) & "_" & aCabParam(3) & ".log")
                     If Not System.IO.File.Exists(aCabLog) _
@@ -447,7 +445,7 @@ Public Class frmMain
         If UpInfo.FlagCompleted Then
             aFlagLaunch = True
         ElseIf MsgBox("最新ファイルを適用できませんでした。" & vbCrLf & _
-              "現在の環境下にあるファイルで『タクティクスチャレンジv2』を実行しますか？", 4, Me.Text) = 6 Then
+              "現在の環境下にあるファイルで『タクティクスチャレンジv2』を実行しますか？", MsgBoxStyle.YesNo, Me.Text) = MsgBoxResult.Yes Then
             aFlagLaunch = True
         End If
         If aFlagLaunch Then
